@@ -193,8 +193,10 @@ Public Class FrmKegiatan
     End Sub
 
     Private Sub btnBatal_Click(sender As Object, e As EventArgs) Handles btnBatal.Click
-        ResetForm()
+        ' Clearing the selection raises SelectionChanged, which reloads the fields from the current
+        ' row, so the fields are cleared after it.
         dgvKegiatan.ClearSelection()
+        ResetForm()
     End Sub
 
     Private Sub btnPilihGunakan_Click(sender As Object, e As EventArgs) Handles btnPilihGunakan.Click
