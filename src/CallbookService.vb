@@ -24,8 +24,8 @@ End Class
 Module CallbookService
 
     ' Daftar Domain, naik dari yang utama ke cadangan
-    Private ReadOnly DomainUtama As String = "https://callbook-utama.example/aa/proxy.php?callsign="
-    Private ReadOnly DomainBackup As String = "https://callbook-cadangan.example/aa/proxy.php?callsign="
+    Private ReadOnly DomainUtama As String = ConfigurationManager.AppSettings("DomainUtama")
+    Private ReadOnly DomainBackup As String = ConfigurationManager.AppSettings("DomainBackup")
 
     ''' <summary>
     ''' Missing or null JSON values become empty strings.
@@ -187,7 +187,7 @@ Module CallbookService
         Using webClient As New WebClient()
             webClient.Headers.Add("User-Agent", "Mozilla/5.0 (dalraVia-Compatible Logger)")
             webClient.Encoding = Encoding.UTF8
-            isiCsv = webClient.DownloadString("https://callbook-sinkron.example/db/callbook.csv")
+            isiCsv = webClient.DownloadString(ConfigurationManager.AppSettings("UrlSinkron"))
         End Using
 
         Dim quote As String = ChrW(34)
