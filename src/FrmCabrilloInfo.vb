@@ -9,7 +9,7 @@ Partial Public Class FrmCabrilloInfo
     Public Sub New(namaKegiatanDefault As String)
         Me.Text = "Info Cabrillo"
         Me.Width = 420
-        Me.Height = 480
+        Me.Height = 570
         Me.StartPosition = FormStartPosition.CenterParent
         Me.FormBorderStyle = FormBorderStyle.FixedDialog
         Me.MaximizeBox = False
