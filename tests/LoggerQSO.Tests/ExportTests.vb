@@ -42,6 +42,7 @@ Public Class ExportTests
     Public Sub Cabrillo_WritesTheHeaderFormAndOneQsoLine()
         Dim id = KegiatanDenganQso()
         Using frm As New FrmCabrilloInfo("Field Day")
+            Assert.InRange(Ambil(Of Button)(frm, "btnOk").Bottom, 0, frm.ClientSize.Height)
             Ambil(Of TextBox)(frm, "txtNamaOperator").Text = "  Budi  "
             Ambil(Of TextBox)(frm, "txtKota").Text = "Bandung"
             Jalankan(frm, "btnOk_Click")
