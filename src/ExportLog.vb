@@ -167,7 +167,8 @@ Module ExportLog
         Select Case mode.ToUpper()
             Case "SSB", "AM", "FM" : Return "PH"
             Case "CW" : Return "CW"
-            Case "FT8", "FT4", "PSK31", "RTTY" : Return "DG"
+            Case "RTTY" : Return "RY"
+            Case "FT8", "FT4", "PSK31" : Return "DG"
             ' Any mode not listed, other digital modes included, is reported as phone.
             Case Else : Return "PH"
         End Select
@@ -181,10 +182,10 @@ Module ExportLog
 
     Private Function KonversiWaktuCabrillo(waktu As String) As String
         Dim ts As TimeSpan
-        ' "14:05" gives "1405", and seconds are dropped. The padding below applies only when
-        ' parsing fails: "905" gives "0905".
-        If TimeSpan.TryParse(waktu, ts) Then Return ts.ToString("hhmm")
-        Return waktu.Replace(":", "").PadLeft(4, "0"c)
+        ' "14:05" gives "1405", and seconds are dropped. Time without colons is not parsed, as it
+        ' would be read as days: "905" gives "0905" and "140530" gives "1405".
+        If waktu.Contains(":") AndAlso TimeSpan.TryParse(waktu, ts) Then Return ts.ToString("hhmm")
+        Return waktu.Replace(":", "").PadLeft(4, "0"c).Substring(0, 4)
     End Function
 
 #End Region

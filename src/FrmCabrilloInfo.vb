@@ -27,8 +27,8 @@ Partial Public Class FrmCabrilloInfo
         cboKategoriOperator.Location = New Point(15, y + 20)
         cboKategoriOperator.Width = 370
         cboKategoriOperator.Items.AddRange({"SINGLE-OP", "MULTI-OP", "CHECKLOG"})
-        ' btnOk_Click calls SelectedItem.ToString() on every list, so each one starts with its
-        ' first item selected.
+        ' Each list starts with its first item selected. btnOk_Click reads the list's text, so a
+        ' value typed in is taken as it stands.
         cboKategoriOperator.SelectedIndex = 0
         Me.Controls.Add(cboKategoriOperator)
         y += 45
@@ -99,10 +99,10 @@ Partial Public Class FrmCabrilloInfo
         ' country is fixed and has no field on the form.
         Hasil = New InfoCabrillo() With {
             .NamaKontes = txtNamaKontes.Text.Trim(),
-            .KategoriOperator = cboKategoriOperator.SelectedItem.ToString(),
-            .KategoriBand = cboKategoriBand.SelectedItem.ToString(),
-            .KategoriPower = cboKategoriPower.SelectedItem.ToString(),
-            .KategoriMode = cboKategoriMode.SelectedItem.ToString(),
+            .KategoriOperator = cboKategoriOperator.Text.Trim(),
+            .KategoriBand = cboKategoriBand.Text.Trim(),
+            .KategoriPower = cboKategoriPower.Text.Trim(),
+            .KategoriMode = cboKategoriMode.Text.Trim(),
             .NamaOperator = txtNamaOperator.Text.Trim(),
             .Klub = txtKlub.Text.Trim(),
             .Alamat = txtAlamat.Text.Trim(),

@@ -45,13 +45,15 @@ Public Class ExportTests
             Assert.InRange(Ambil(Of Button)(frm, "btnOk").Bottom, 0, frm.ClientSize.Height)
             Ambil(Of TextBox)(frm, "txtNamaOperator").Text = "  Budi  "
             Ambil(Of TextBox)(frm, "txtKota").Text = "Bandung"
+            Ambil(Of ComboBox)(frm, "cboKategoriBand").Text = ""
+            Ambil(Of ComboBox)(frm, "cboKategoriPower").Text = "LOW-5W"
             Jalankan(frm, "btnOk_Click")
             Assert.Equal(DialogResult.OK, frm.DialogResult)
             ExportLog.EksporCabrillo(id, "YB0ABC", frm.Hasil, berkas)
         End Using
         Dim baris = File.ReadAllLines(berkas)
-        Assert.Equal({"START-OF-LOG: 3.0", "CALLSIGN: YB0ABC", "CONTEST: Field Day", "CATEGORY-OPERATOR: SINGLE-OP", "CATEGORY-BAND: ALL",
-                      "CATEGORY-POWER: HIGH", "CATEGORY-MODE: SSB", "NAME: Budi", "ADDRESS: ", "ADDRESS-CITY: Bandung",
+        Assert.Equal({"START-OF-LOG: 3.0", "CALLSIGN: YB0ABC", "CONTEST: Field Day", "CATEGORY-OPERATOR: SINGLE-OP", "CATEGORY-BAND: ",
+                      "CATEGORY-POWER: LOW-5W", "CATEGORY-MODE: SSB", "NAME: Budi", "ADDRESS: ", "ADDRESS-CITY: Bandung",
                       "ADDRESS-STATE-PROVINCE: ", "ADDRESS-COUNTRY: Indonesia",
                       "QSO: 14074 PH 2026-12-15 1405 YB0ABC        59  007    YC2XYZ        57  012",
                       "END-OF-LOG:"}, baris)
@@ -64,14 +66,16 @@ Public Class ExportTests
         Database.InsertQso(1, "YC2BBB", "20m", "abc", "", "FT8", "", "", "2026-12-15", "23:59:59", "-10", "-12", "", "", "", "", "", "")
         Database.InsertQso(1, "YD3CCC", "2m", "145.500", "", "FM", "", "", "2026-12-15", "00:01", "59", "59", "", "", "", "", "", "")
         Database.InsertQso(1, "YB9DDD", "6m", "50.313", "", "JT65", "", "", "2026-12-15", "12:00", "59", "59", "", "", "", "", "", "")
+        Database.InsertQso(1, "YC8EEE", "80m", "3.580", "", "RTTY", "", "", "2026-12-15", "140530", "599", "599", "", "", "", "", "", "")
         ExportLog.EksporCabrillo(1, "YB0ABC", New InfoCabrillo() With {.Klub = "ORARI"}, berkas)
         Dim baris = File.ReadAllLines(berkas)
         Assert.Contains("CLUB: ORARI", baris)
         Dim qso = baris.Where(Function(b) b.StartsWith("QSO:")).ToArray()
-        Assert.StartsWith("QSO: 50313 PH 2026-12-15 1200 ", qso(0))
-        Assert.StartsWith("QSO: 145500 PH 2026-12-15 0001 ", qso(1))
-        Assert.StartsWith("QSO:   abc DG 2026-12-15 2359 ", qso(2))
-        Assert.StartsWith("QSO:  7025 CW 2026-12-15 0905 ", qso(3))
+        Assert.StartsWith("QSO:  3580 RY 2026-12-15 1405 ", qso(0))
+        Assert.StartsWith("QSO: 50313 PH 2026-12-15 1200 ", qso(1))
+        Assert.StartsWith("QSO: 145500 PH 2026-12-15 0001 ", qso(2))
+        Assert.StartsWith("QSO:   abc DG 2026-12-15 2359 ", qso(3))
+        Assert.StartsWith("QSO:  7025 CW 2026-12-15 0905 ", qso(4))
     End Sub
 
 End Class
