@@ -356,7 +356,7 @@ Public Class FrmMain
                 txtGridLawan.Text = hasil.Grid
             End If
             ' peringatan izin tidak aktif
-            If Not String.IsNullOrEmpty(hasil.StatusIzin) AndAlso Not hasil.StatusIzin.ToUpper().Contains("AKTIF") Then
+            If Not String.IsNullOrEmpty(hasil.StatusIzin) AndAlso hasil.StatusIzin.Trim().ToUpper() <> "AKTIF" Then
                 lblStatusCallbook.ForeColor = Color.DarkOrange
                 lblStatusCallbook.Text = "Ditemukan (" & hasil.Sumber & ") - PERHATIAN: status izin " & hasil.StatusIzin
             Else
@@ -368,6 +368,10 @@ Public Class FrmMain
                 lblStatusCallbook.Text = txtSumber
             End If
         Else
+            ' What an earlier lookup filled in belongs to another callsign.
+            txtNamaLawan.Clear()
+            txtProvinsiLawan.Clear()
+            txtGridLawan.Clear()
             lblStatusCallbook.ForeColor = Color.DarkRed
             lblStatusCallbook.Text = "Callsign tidak ditemukan di lokal maupun online. Isi manual."
         End If

@@ -28,6 +28,9 @@ Public Class CallbookTests
             callsign.Text = "YB9DDD"
             Jalankan(frm, "txtCallsignLawan_Leave")
             Assert.StartsWith("Callsign tidak ditemukan", status.Text)
+            For Each isian In {"txtNamaLawan", "txtProvinsiLawan", "txtGridLawan"}
+                Assert.Equal("", Ambil(Of TextBox)(frm, isian).Text)
+            Next
             callsign.Text = "YC2BBB"
             Jalankan(frm, "txtCallsignLawan_Leave")
             Assert.Equal("Ditemukan (LOKAL)", status.Text)
