@@ -152,12 +152,12 @@ Module Database
 
     Public Function GetNextSerial(kegiatanId As Integer) As String
         Using conn = OpenConn()
-            Using cmd As New SQLiteCommand("SELECT COUNT(*) FROM QSO WHERE KegiatanId=@id", conn)
+            Using cmd As New SQLiteCommand("SELECT COALESCE(MAX(CAST(SerialSent AS INTEGER)), 0) FROM QSO WHERE KegiatanId=@id", conn)
                 cmd.Parameters.AddWithValue("@id", kegiatanId)
                 Dim count As Integer = Convert.ToInt32(cmd.ExecuteScalar())
-                ' The next serial is the row count plus one, padded to three digits: 5 contacts
-                ' give "006". From 999 contacts on it gives four digits. It counts rows rather
-                ' than reading the highest serial, so deleting a contact lowers the next number.
+                ' The next serial is the highest serial sent plus one, padded to three digits:
+                ' after "005" comes "006". From 999 on it gives four digits. Deleting a contact
+                ' does not lower it, so a sent number is not given again.
                 Return (count + 1).ToString("000")
             End Using
         End Using

@@ -59,16 +59,16 @@ Public Class DatabaseTests
     End Sub
 
     <Fact>
-    Public Sub NextSerial_CountsTheEventsRows()
+    Public Sub NextSerial_FollowsTheEventsHighestSerial()
         DatabaseBaru()
         Dim id = CInt(Database.InsertKegiatan("A", "", "", ""))
         Assert.Equal("001", Database.GetNextSerial(id))
-        Dim pertama = TambahQso(id, "YC2XYZ", "20m", "SSB")
-        TambahQso(id, "YB1AAA", "20m", "SSB")
-        TambahQso(CInt(Database.InsertKegiatan("B", "", "", "")), "YB1AAA", "20m", "SSB")
+        Dim pertama = TambahQso(id, "YC2XYZ", "20m", "SSB", "001")
+        TambahQso(id, "YB1AAA", "20m", "SSB", "002")
+        TambahQso(CInt(Database.InsertKegiatan("B", "", "", "")), "YB1AAA", "20m", "SSB", "007")
         Assert.Equal("003", Database.GetNextSerial(id))
         Database.DeleteQso(CInt(pertama))
-        Assert.Equal("002", Database.GetNextSerial(id))
+        Assert.Equal("003", Database.GetNextSerial(id))
     End Sub
 
     <Fact>
