@@ -149,7 +149,7 @@ Public Class FrmKegiatan
         txtGrid.Clear()
     End Sub
 
-    Private Sub dgvKegiatan_SelectionChanged(sender As Object, e As EventArgs) Handles dgvKegiatan.SelectionChanged
+    Private Sub dgvKegiatan_SelectionChanged(sender As Object, e As EventArgs) Handles dgvKegiatan.SelectionChanged, dgvKegiatan.CellClick
         If dgvKegiatan.CurrentRow Is Nothing Then Return
         Dim rowTerpilih As DataGridViewRow = dgvKegiatan.CurrentRow
         idSedangDiedit = Convert.ToInt32(rowTerpilih.Cells("Id").Value)
