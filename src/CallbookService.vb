@@ -201,20 +201,20 @@ Module CallbookService
             Dim s = b.Trim()
             If s.Length = 0 Then Continue For
             ' The outer quotes are stripped, then fields are split on quote-comma-quote. For
-            ' example, "YB0ABC","Budi","OI33" becomes YB0ABC, Budi, OI33.
+            ' example, "YB0ABC","Budi","Jawa Barat" becomes YB0ABC, Budi, Jawa Barat.
             If s.StartsWith(quote) Then s = s.Substring(1)
             If s.EndsWith(quote) Then s = s.Substring(0, s.Length - 1)
 
-            Dim lol = s.Split(New String() {pemisah}, StringSplitOptions.None)
+            Dim kolom = s.Split(New String() {pemisah}, StringSplitOptions.None)
             ' A line without quote-comma-quote yields one field and is skipped.
-            If lol.Length >= 2 Then
-                Dim cs = lol(0).Trim().ToUpper()
+            If kolom.Length >= 2 Then
+                Dim cs = kolom(0).Trim().ToUpper()
                 ' The header row and empty callsigns are dropped.
                 If cs = "CALLSIGN" OrElse cs.Length = 0 Then Continue For
-                Dim nama = lol(1).Trim()
-                ' The grid column is optional; a two-field line gets an empty grid.
-                Dim grid = If(lol.Length >= 3, lol(2).Trim(), "")
-                daftar.Add(New Tuple(Of String, String, String)(cs, nama, grid))
+                Dim nama = kolom(1).Trim()
+                ' The province column is optional; a two-field line gets an empty province.
+                Dim provinsi = If(kolom.Length >= 3, kolom(2).Trim(), "")
+                daftar.Add(New Tuple(Of String, String, String)(cs, nama, provinsi))
             End If
         Next
 
