@@ -36,8 +36,8 @@ Module CallbookService
     End Function
 
     ''' <summary>
-    ''' [LEVEL 1] Hanya mencari data di database lokal (cepat, 0 detik).
-    ''' Digunakan oleh FrmKegiatan saat user mengetik callsign (keypress).
+    ''' Hanya mencari data di database lokal (cepat, 0 detik).
+    ''' Digunakan oleh FrmMain saat "Paksa Offline" dicentang.
     ''' </summary>
     Public Function CariCallsignLokalSaja(callsign As String) As CallbookResult
         ' Callsigns are trimmed and upper-cased so lookups and cached rows use the same key. A
@@ -64,8 +64,8 @@ Module CallbookService
     End Function
 
     ''' <summary>
-    ''' [LEVEL 2] Mencari lokal dulu. Jika tidak ada, fetch ke internet (bisa 5-30 detik).
-    ''' Digunakan HANYA oleh FrmCallbook saat user klik "Cari Manual".
+    ''' Mencari lokal dulu. Jika tidak ada, fetch ke internet (bisa 5-30 detik).
+    ''' Digunakan oleh FrmMain (tidak offline) dan FrmCallbook.
     ''' </summary>
     Public Function CariCallsign(callsign As String) As CallbookResult
         callsign = callsign.Trim().ToUpper()
