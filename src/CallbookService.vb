@@ -108,14 +108,9 @@ Module CallbookService
     ' FUNGSI INTERNAL: Mencari via internet
     ' ============================================================
     Private Function CariCallsignOnline(callsign As String) As CallbookResult
-        Dim hasilAkhir As New CallbookResult With {
-            .Callsign = callsign,
-            .Ditemukan = False
-        }
-
         ' The backup is asked whenever the primary does not return a hit, whether it answered
         ' "found": false or failed with an error.
-        hasilAkhir = AmbilDariEndpoint(DomainUtama & Uri.EscapeDataString(callsign), callsign, "ONLINE (callbook-utama.example)")
+        Dim hasilAkhir = AmbilDariEndpoint(DomainUtama & Uri.EscapeDataString(callsign), callsign, "ONLINE (callbook-utama.example)")
         If Not hasilAkhir.Ditemukan Then
             hasilAkhir = AmbilDariEndpoint(DomainBackup & Uri.EscapeDataString(callsign), callsign, "ONLINE (callbook-cadangan.example - backup)")
         End If
