@@ -154,11 +154,11 @@ Module Database
         Using conn = OpenConn()
             Using cmd As New SQLiteCommand("SELECT COALESCE(MAX(CAST(SerialSent AS INTEGER)), 0) FROM QSO WHERE KegiatanId=@id", conn)
                 cmd.Parameters.AddWithValue("@id", kegiatanId)
-                Dim count As Integer = Convert.ToInt32(cmd.ExecuteScalar())
+                Dim serialTertinggi As Integer = Convert.ToInt32(cmd.ExecuteScalar())
                 ' The next serial is the highest serial sent plus one, padded to three digits:
                 ' after "005" comes "006". From 999 on it gives four digits. Deleting a contact
                 ' does not lower it, so a sent number is not given again.
-                Return (count + 1).ToString("000")
+                Return (serialTertinggi + 1).ToString("000")
             End Using
         End Using
     End Function
