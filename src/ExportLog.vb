@@ -15,7 +15,7 @@ Module ExportLog
         sb.Append(TulisTagAdif("PROGRAMVERSION", "1.0"))
         sb.Append(TulisTagAdif("CREATED_TIMESTAMP", DateTime.UtcNow.ToString("yyyyMMdd HHmmss")))
         ' <EOH> closes the header, and the tags above it are header fields, not a contact.
-        sb.Append("" & vbCrLf & "<EOH>" & vbCrLf & vbCrLf)
+        sb.Append(vbCrLf & "<EOH>" & vbCrLf & vbCrLf)
 
         ' Data QSO
         For Each row As DataRow In dt.Rows
