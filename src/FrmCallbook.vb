@@ -23,11 +23,10 @@ Partial Public Class FrmCallbook
         grpCari.Text = "  Cari Callsign"
         grpCari.Location = New Point(15, 15)
         grpCari.Size = New Size(430, 90)
-        Dim grpC = grpCari
-        grpC.BackColor = WarnaBiruMuda
-        grpC.ForeColor = WarnaBiruTua
-        grpC.Font = New Font(Me.Font, FontStyle.Bold)
-        AddHandler grpC.Paint, AddressOf GambarBorderTegas
+        grpCari.BackColor = WarnaBiruMuda
+        grpCari.ForeColor = WarnaBiruTua
+        grpCari.Font = New Font(Me.Font, FontStyle.Bold)
+        AddHandler grpCari.Paint, AddressOf GambarBorderTegas
         Me.Controls.Add(grpCari)
 
         Dim lblInput As New Label() : lblInput.Text = "Ketik callsign (otomatis dicari):" : lblInput.Location = New Point(10, 25) : lblInput.AutoSize = True : grpCari.Controls.Add(lblInput)
@@ -44,11 +43,10 @@ Partial Public Class FrmCallbook
         grpHasil.Text = "  Hasil"
         grpHasil.Location = New Point(15, 115)
         grpHasil.Size = New Size(430, 250)
-        Dim grpH = grpHasil
-        grpH.BackColor = WarnaBiruMuda
-        grpH.ForeColor = WarnaBiruTua
-        grpH.Font = New Font(Me.Font, FontStyle.Bold)
-        AddHandler grpH.Paint, AddressOf GambarBorderTegas
+        grpHasil.BackColor = WarnaBiruMuda
+        grpHasil.ForeColor = WarnaBiruTua
+        grpHasil.Font = New Font(Me.Font, FontStyle.Bold)
+        AddHandler grpHasil.Paint, AddressOf GambarBorderTegas
         Me.Controls.Add(grpHasil)
 
         Dim y As Integer = 25
