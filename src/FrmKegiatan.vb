@@ -26,9 +26,9 @@ Public Class FrmKegiatan
         Me.BackColor = WarnaBiruMudaForm
 
         ' The icon is optional; if the file is missing, the form keeps its default icon.
-        Dim icoFolder As String = Path.Combine(Application.StartupPath, "qso2 (2).ico")
-        If File.Exists(icoFolder) Then
-            Me.Icon = New Icon(icoFolder)
+        Dim pathIcon As String = Path.Combine(Application.StartupPath, "qso2 (2).ico")
+        If File.Exists(pathIcon) Then
+            Me.Icon = New Icon(pathIcon)
         End If
 
         SusunTampilan()
