@@ -53,56 +53,56 @@ Public Class FrmKegiatan
 
         ' Each field sits 55 px below the previous one, with its box 20 px under the label: labels
         ' at 100, 155, 210 and 265, then button rows at 325 and 370.
-        Dim yStasiunLabel As Integer = 100
+        Dim y As Integer = 100
         Dim lblKegiatan As New Label
-        lblKegiatan.Text = "Kegiatan" : lblKegiatan.Location = New Point(20, yStasiunLabel) : lblKegiatan.AutoSize = True : Me.Controls.Add(lblKegiatan)
-        txtNamaKegiatan.Location = New Point(20, yStasiunLabel + 20)
+        lblKegiatan.Text = "Kegiatan" : lblKegiatan.Location = New Point(20, y) : lblKegiatan.AutoSize = True : Me.Controls.Add(lblKegiatan)
+        txtNamaKegiatan.Location = New Point(20, y + 20)
         txtNamaKegiatan.Width = 220
         Me.Controls.Add(txtNamaKegiatan)
 
-        yStasiunLabel = yStasiunLabel + 55
+        y = y + 55
         Dim lblCallsignStasiun As New Label
-        lblCallsignStasiun.Text = "Callsign Stasiun" : lblCallsignStasiun.Location = New Point(20, yStasiunLabel) : lblCallsignStasiun.AutoSize = True : Me.Controls.Add(lblCallsignStasiun)
-        txtCallsignStasiun.Location = New Point(20, yStasiunLabel + 20)
+        lblCallsignStasiun.Text = "Callsign Stasiun" : lblCallsignStasiun.Location = New Point(20, y) : lblCallsignStasiun.AutoSize = True : Me.Controls.Add(lblCallsignStasiun)
+        txtCallsignStasiun.Location = New Point(20, y + 20)
         txtCallsignStasiun.Width = 220
         txtCallsignStasiun.CharacterCasing = CharacterCasing.Upper
         Me.Controls.Add(txtCallsignStasiun)
 
-        yStasiunLabel = yStasiunLabel + 55
+        y = y + 55
         Dim lblCallsignOperator As New Label
-        lblCallsignOperator.Text = "Callsign Operator" : lblCallsignOperator.Location = New Point(20, yStasiunLabel) : lblCallsignOperator.AutoSize = True : Me.Controls.Add(lblCallsignOperator)
-        txtCallsignOperator.Location = New Point(20, yStasiunLabel + 20)
+        lblCallsignOperator.Text = "Callsign Operator" : lblCallsignOperator.Location = New Point(20, y) : lblCallsignOperator.AutoSize = True : Me.Controls.Add(lblCallsignOperator)
+        txtCallsignOperator.Location = New Point(20, y + 20)
         txtCallsignOperator.Width = 220
         txtCallsignOperator.CharacterCasing = CharacterCasing.Upper
         Me.Controls.Add(txtCallsignOperator)
 
-        yStasiunLabel = yStasiunLabel + 55
+        y = y + 55
         Dim lblGrid As New Label
-        lblGrid.Text = "Posisi Grid" : lblGrid.Location = New Point(20, yStasiunLabel) : lblGrid.AutoSize = True : Me.Controls.Add(lblGrid)
-        txtGrid.Location = New Point(20, yStasiunLabel + 20)
+        lblGrid.Text = "Posisi Grid" : lblGrid.Location = New Point(20, y) : lblGrid.AutoSize = True : Me.Controls.Add(lblGrid)
+        txtGrid.Location = New Point(20, y + 20)
         txtGrid.Width = 220
         txtGrid.CharacterCasing = CharacterCasing.Upper
         Me.Controls.Add(txtGrid)
 
-        yStasiunLabel = yStasiunLabel + 60
+        y = y + 60
         btnTambah.Text = "TAMBAH"
-        btnTambah.Location = New Point(20, yStasiunLabel)
+        btnTambah.Location = New Point(20, y)
         btnTambah.Size = New Size(105, 35)
         Me.Controls.Add(btnTambah)
 
         btnUbah.Text = "UBAH"
-        btnUbah.Location = New Point(135, yStasiunLabel)
+        btnUbah.Location = New Point(135, y)
         btnUbah.Size = New Size(105, 35)
         Me.Controls.Add(btnUbah)
 
-        yStasiunLabel = yStasiunLabel + 45
+        y = y + 45
         btnHapus.Text = "HAPUS"
-        btnHapus.Location = New Point(20, yStasiunLabel)
+        btnHapus.Location = New Point(20, y)
         btnHapus.Size = New Size(105, 35)
         Me.Controls.Add(btnHapus)
 
         btnBatal.Text = "BATAL"
-        btnBatal.Location = New Point(135, yStasiunLabel)
+        btnBatal.Location = New Point(135, y)
         btnBatal.Size = New Size(105, 35)
         Me.Controls.Add(btnBatal)
 
