@@ -329,8 +329,8 @@ Public Class FrmMain
     End Sub
 
     Private Sub CariCallsignSekarang()
-        Dim call_text As String = txtCallsignLawan.Text.Trim()
-        If String.IsNullOrEmpty(call_text) Then Exit Sub
+        Dim callsignLawan As String = txtCallsignLawan.Text.Trim()
+        If String.IsNullOrEmpty(callsignLawan) Then Exit Sub
 
         lblStatusCallbook.Text = "Mencari callsign..."
         ' The lookup below runs on the UI thread and blocks it. Refresh paints the "searching"
@@ -342,9 +342,9 @@ Public Class FrmMain
         If chkPaksaOffline.Checked Then
             ' Forced offline limits the lookup to the local callbook, so no network call is
             ' attempted.
-            hasil = CallbookService.CariCallsignLokalSaja(call_text)
+            hasil = CallbookService.CariCallsignLokalSaja(callsignLawan)
         Else
-            hasil = CallbookService.CariCallsign(call_text)  ' cek lokal + online + insert lokal
+            hasil = CallbookService.CariCallsign(callsignLawan)  ' cek lokal + online + insert lokal
         End If
 
         If hasil.Ditemukan Then
@@ -381,12 +381,12 @@ Public Class FrmMain
         ' The warning is cleared first, so every early exit below leaves it blank.
         lblDupeWarning.Text = ""
         If kegiatanId = -1 Then Exit Sub
-        Dim calls As String = txtCallsignLawan.Text.Trim()
-        If String.IsNullOrEmpty(calls) Then Exit Sub
+        Dim callsignLawan As String = txtCallsignLawan.Text.Trim()
+        If String.IsNullOrEmpty(callsignLawan) Then Exit Sub
         If cboBand.SelectedItem Is Nothing Then Exit Sub
         If cboMode.SelectedItem Is Nothing Then Exit Sub
 
-        If Database.IsDupeQso(kegiatanId, calls, cboBand.SelectedItem.ToString(), cboMode.SelectedItem.ToString()) Then
+        If Database.IsDupeQso(kegiatanId, callsignLawan, cboBand.SelectedItem.ToString(), cboMode.SelectedItem.ToString()) Then
             lblDupeWarning.Text = "⚠ DUPE!"
         End If
     End Sub
