@@ -361,11 +361,11 @@ Public Class FrmMain
                 lblStatusCallbook.Text = "Ditemukan (" & hasil.Sumber & ") - PERHATIAN: status izin " & hasil.StatusIzin
             Else
                 lblStatusCallbook.ForeColor = Color.DarkGreen
-                Dim txtSumber As String = "Ditemukan (" & hasil.Sumber & ")"
+                Dim teksStatus As String = "Ditemukan (" & hasil.Sumber & ")"
                 If Not String.IsNullOrEmpty(hasil.Tingkat) Then
-                    txtSumber &= " - " & hasil.Tingkat
+                    teksStatus &= " - " & hasil.Tingkat
                 End If
-                lblStatusCallbook.Text = txtSumber
+                lblStatusCallbook.Text = teksStatus
             End If
         Else
             ' What an earlier lookup filled in belongs to another callsign.
