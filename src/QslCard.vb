@@ -337,7 +337,7 @@ Public Module QslCard
         End Using
         Using fOp As New Font("Segoe UI", 26, FontStyle.Regular, GraphicsUnit.Pixel)
             Dim sOp As String = $"Op: {d.OpCall}" & If(d.Grid <> "", $"   ·   Grid: {d.Grid}", "")
-            g.DrawString(sOp, fOp, New SolidBrush(Color.FromArgb(245, 225, 190)), CType(xLogo + 4, Single), CType(header.Y + 198, Single))
+            g.DrawString(sOp, fOp, New SolidBrush(Color.FromArgb(245, 225, 190)), xLogo + 4, header.Y + 198)
         End Using
 
         ' --- Watermark QSL di kanan header ---
@@ -345,16 +345,16 @@ Public Module QslCard
             ' Measuring the watermark keeps it 30 pixels from the header's right edge whatever the
             ' font's actual width.
             Dim ukur As SizeF = g.MeasureString("QSL", fWm)
-            g.DrawString("QSL", fWm, New SolidBrush(Color.FromArgb(70, 255, 255, 255)), header.Right - ukur.Width - 30, CType(header.Y + 60, Single))
+            g.DrawString("QSL", fWm, New SolidBrush(Color.FromArgb(70, 255, 255, 255)), header.Right - ukur.Width - 30, header.Y + 60)
         End Using
 
         ' --- Label "To Radio" + callsign lawan besar, di bawah header ---
         Dim yKepada As Integer = header.Bottom + 40
         Using fLabel As New Font("Segoe UI", 34, FontStyle.Regular, GraphicsUnit.Pixel)
-            g.DrawString("To Radio", fLabel, New SolidBrush(Color.FromArgb(120, 80, 45)), CType(panel.X + 50, Single), CType(yKepada + 22, Single))
+            g.DrawString("To Radio", fLabel, New SolidBrush(Color.FromArgb(120, 80, 45)), panel.X + 50, yKepada + 22)
         End Using
         Using fKe As New Font("Arial Black", 84, FontStyle.Bold, GraphicsUnit.Pixel)
-            g.DrawString(d.KeCall, fKe, New SolidBrush(tua), CType(panel.X + 220, Single), CType(yKepada - 8, Single))
+            g.DrawString(d.KeCall, fKe, New SolidBrush(tua), panel.X + 220, yKepada - 8)
         End Using
         If d.Nama <> "" Then
             Using fNama As New Font("Segoe UI", 30, FontStyle.Italic, GraphicsUnit.Pixel)
@@ -367,14 +367,14 @@ Public Module QslCard
 
         ' --- Pesan penutup ---
         Using fCatat As New Font("Georgia", 40, FontStyle.Bold Or FontStyle.Italic, GraphicsUnit.Pixel)
-            g.DrawString("Confirming our QSO.  " & d.Pesan, fCatat, New SolidBrush(tua), CType(panel.X + 50, Single), CType(panel.Bottom - 120, Single))
+            g.DrawString("Confirming our QSO.  " & d.Pesan, fCatat, New SolidBrush(tua), panel.X + 50, panel.Bottom - 120)
         End Using
 
         ' --- Credit di pojok kanan bawah ---
         Using fKaki As New Font("Segoe UI", 20, FontStyle.Regular, GraphicsUnit.Pixel)
             Dim teksKaki As String = "QSL Card dibuat dengan Logger QSO · N0CALL"
             Dim ukurKaki As SizeF = g.MeasureString(teksKaki, fKaki)
-            g.DrawString(teksKaki, fKaki, New SolidBrush(Color.FromArgb(150, 110, 70)), panel.Right - ukurKaki.Width - 30, CType(panel.Bottom - 42, Single))
+            g.DrawString(teksKaki, fKaki, New SolidBrush(Color.FromArgb(150, 110, 70)), panel.Right - ukurKaki.Width - 30, panel.Bottom - 42)
         End Using
     End Sub
 
@@ -424,7 +424,7 @@ Public Module QslCard
         Using fPesan As New Font("Segoe UI", 22, FontStyle.Bold, GraphicsUnit.Pixel)
             Dim txt As String = d.Pesan & "   ·   Op: " & d.OpCall &
                                 If(d.Grid <> "", "   ·   Grid: " & d.Grid, "")
-            g.DrawString(txt, fPesan, New SolidBrush(tua), CType(panel.X + 30, Single), CType(panel.Bottom - 44, Single))
+            g.DrawString(txt, fPesan, New SolidBrush(tua), panel.X + 30, panel.Bottom - 44)
         End Using
     End Sub
 
