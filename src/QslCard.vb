@@ -452,7 +452,7 @@ Public Module QslCard
             g.FillRectangle(putih, r.X, r.Y + tinggiHeader, r.Width, r.Height - tinggiHeader)
         End Using
 
-        Dim sfKiri As New StringFormat() With {.Alignment = StringAlignment.Center, .LineAlignment = StringAlignment.Center}
+        Dim sfTengah As New StringFormat() With {.Alignment = StringAlignment.Center, .LineAlignment = StringAlignment.Center}
         Dim xSel As Single = r.X
         Using fHeader As New Font("Segoe UI", CSng(tinggiHeader * 0.42), FontStyle.Bold, GraphicsUnit.Pixel),
             fIsi As New Font("Consolas", CSng((r.Height - tinggiHeader) * 0.5), FontStyle.Bold, GraphicsUnit.Pixel),
@@ -460,7 +460,7 @@ Public Module QslCard
             For i As Integer = 0 To judul.Length - 1
                 Dim lebarKolom As Single = r.Width * bobot(i) / totalBobot
                 g.DrawString(judul(i), fHeader, Brushes.White,
-                             New RectangleF(xSel, r.Y, lebarKolom, tinggiHeader), sfKiri)
+                             New RectangleF(xSel, r.Y, lebarKolom, tinggiHeader), sfTengah)
                 TulisPasTengah(g, isi(i), fIsi, tua,
                                New RectangleF(xSel + 4, r.Y + tinggiHeader, lebarKolom - 8, r.Height - tinggiHeader))
                 ' No separator before the first column; the outer frame drawn afterwards covers
