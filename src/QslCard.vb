@@ -564,12 +564,12 @@ Public Module QslCard
     Public Function NamaFile(d As DataQsl) As String
         ' Every character outside A-Z and 0-9 becomes an underscore, so "YD1ABC/P" gives
         ' "YD1ABC_P".
-        Dim call2 As String = Regex.Replace(d.KeCall.ToUpper(), "[^A-Z0-9]", "_")
+        Dim callBersih As String = Regex.Replace(d.KeCall.ToUpper(), "[^A-Z0-9]", "_")
         Dim tgl As String = Regex.Replace(d.Tanggal, "[^0-9]", "")
         ' Only digits are kept, so "14:05" becomes "1405". Two contacts with the same callsign,
         ' date and time get the same name, and the later card overwrites the earlier file.
         Dim jam As String = Regex.Replace(d.Jam, "[^0-9]", "")
-        Return call2 & "_" & tgl & "_" & jam & ".jpg"
+        Return callBersih & "_" & tgl & "_" & jam & ".jpg"
     End Function
 
     ''' <summary>
