@@ -125,10 +125,10 @@ Public Module TemaKayu
                 End Using
             Next
 
-            Using pena3 As New Pen(Color.FromArgb(90, 50, 28, 10), 2.0F)
+            Using penaSambung As New Pen(Color.FromArgb(90, 50, 28, 10), 2.0F)
                 ' With a 512-pixel tile the lines fall at 0, 128, 256, 384 and 512.
                 For y As Integer = 0 To tinggi Step 128
-                    g.DrawLine(pena3, 0, y, lebar, y)
+                    g.DrawLine(penaSambung, 0, y, lebar, y)
                 Next
             End Using
         End Using
