@@ -444,8 +444,8 @@ Public Module QslCard
         Dim tinggiHeader As Integer = CInt(r.Height * 0.38)
 
         ' Latar header tabel
-        Using hit As New SolidBrush(tua)
-            g.FillRectangle(hit, r.X, r.Y, r.Width, tinggiHeader)
+        Using kuasHeader As New SolidBrush(tua)
+            g.FillRectangle(kuasHeader, r.X, r.Y, r.Width, tinggiHeader)
         End Using
         ' Latar isi tabel
         Using putih As New SolidBrush(Color.White)
