@@ -18,6 +18,7 @@ Public Class FrmMain
     Private callsignStasiun As String = ""
     Private callsignOperator As String = ""
     Private gridStasiun As String = ""
+    Private gridDariCallbook As String = "" 'grid lawan yang terakhir diisi oleh pencarian callbook
 
     ''' <summary>
     ''' Starts as online. The check in Load replaces this before anything relies on it.
@@ -354,6 +355,7 @@ Public Class FrmMain
             ' field.
             If String.IsNullOrWhiteSpace(txtGridLawan.Text) Then
                 txtGridLawan.Text = hasil.Grid
+                gridDariCallbook = txtGridLawan.Text
             End If
             ' peringatan izin tidak aktif
             If Not String.IsNullOrEmpty(hasil.StatusIzin) AndAlso hasil.StatusIzin.Trim().ToUpper() <> "AKTIF" Then
@@ -368,10 +370,12 @@ Public Class FrmMain
                 lblStatusCallbook.Text = teksStatus
             End If
         Else
-            ' What an earlier lookup filled in belongs to another callsign.
+            ' What an earlier lookup filled in belongs to another callsign. A grid the operator
+            ' typed stays.
             txtNamaLawan.Clear()
             txtProvinsiLawan.Clear()
-            txtGridLawan.Clear()
+            If txtGridLawan.Text = gridDariCallbook Then txtGridLawan.Clear()
+            gridDariCallbook = ""
             lblStatusCallbook.ForeColor = Color.DarkRed
             lblStatusCallbook.Text = "Callsign tidak ditemukan di lokal maupun online. Isi manual."
         End If
@@ -520,6 +524,7 @@ Public Class FrmMain
         ' stops the lookup timer.
         txtCallsignLawan.Clear()
         txtGridLawan.Clear()
+        gridDariCallbook = ""
         txtNamaLawan.Clear()
         txtProvinsiLawan.Clear()
         txtCatatan.Clear()

@@ -28,12 +28,23 @@ Public Class CallbookTests
             callsign.Text = "YB9DDD"
             Jalankan(frm, "txtCallsignLawan_Leave")
             Assert.StartsWith("Callsign tidak ditemukan", status.Text)
-            For Each isian In {"txtNamaLawan", "txtProvinsiLawan", "txtGridLawan"}
+            For Each isian In {"txtNamaLawan", "txtProvinsiLawan"}
                 Assert.Equal("", Ambil(Of TextBox)(frm, isian).Text)
             Next
+            Assert.Equal("OI52", grid.Text)
             callsign.Text = "YC2BBB"
             Jalankan(frm, "txtCallsignLawan_Leave")
             Assert.Equal("Ditemukan (LOKAL)", status.Text)
+
+            ' A grid filled in from the local callbook belongs to that callsign, so the next miss clears it.
+            Database.UpsertCallbookLocal("YC8EEE", "Rudi", "", "OJ11", "", "MANUAL")
+            grid.Clear()
+            callsign.Text = "YC8EEE"
+            Jalankan(frm, "txtCallsignLawan_Leave")
+            Assert.Equal("OJ11", grid.Text)
+            callsign.Text = "ZZ9ZZZ"
+            Jalankan(frm, "txtCallsignLawan_Leave")
+            Assert.Equal("", grid.Text)
         End Using
     End Sub
 
